@@ -35,7 +35,7 @@ Public Module errors
 
         'get error data
         Try
-            For Each child As String In ex.Data
+            For Each child As String In ex.Data.Values
                 data = data + child
             Next
         Catch

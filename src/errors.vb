@@ -7,6 +7,9 @@ Public Module errors
             Dim tmp, tmp2 As Microsoft.Win32.RegistryKey
             tmp = Microsoft.Win32.Registry.CurrentUser.OpenSubKey("Software", True)
             tmp2 = tmp.CreateSubKey("ElriRel\Error")
+            tmp2.Close()
+            tmp.Close()
+            If configloc IsNot Nothing Then configloc.Close()
             configloc = Microsoft.Win32.Registry.CurrentUser.OpenSubKey("Software\ElriRel\Error", True)
         Catch ex As Exception
             ' Stops here so nothing is written when the key could not be opened.
@@ -161,8 +164,8 @@ Public Module errors
     End Sub
     Private Function check(ByVal mystring As String) As String
         ' Each field is wrapped in double quotes in the query, so inner double quotes become
-        ' single quotes.
+        ' single quotes, and the field is escaped so that characters such as & # % + reach the server as written.
         Dim newstring As String = mystring.Replace("""", "'")
-        Return newstring
+        Return Uri.EscapeDataString(newstring)
     End Function
 End Module

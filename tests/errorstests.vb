@@ -38,12 +38,12 @@ Public Class errorstests
     <Fact>
     Public Sub Sending()
         Dim file = Serve()
-        Dim ex = Report("more ""info""")
+        Dim ex = Report("more ""info"" & 50% #1 + 2")
         Dim lines = System.IO.File.ReadAllLines(file)
         Assert.Single(lines)
         Assert.StartsWith("1" & vbTab & """Some'Product""" & vbTab & """" & CStr(Today) & """", lines(0))
         For Each field In {"Version: 4.2", "Error Message: a 'quoted' failure", "Data: alpha42", "Type: System.InvalidOperationException",
-                           "Stack: " & ex.StackTrace.Replace(vbCr, "").Replace(vbLf, "<BR>"), "Extra Information: more 'info'"}
+                           "Stack: " & ex.StackTrace.Replace(vbCr, "").Replace(vbLf, "<BR>"), "Extra Information: more 'info' & 50% #1 + 2"}
             Assert.Contains(field, lines(0))
         Next
     End Sub

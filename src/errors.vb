@@ -13,7 +13,7 @@ Public Module errors
             configloc = Microsoft.Win32.Registry.CurrentUser.OpenSubKey("Software\ElriRel\Error", True)
         Catch ex As Exception
             ' Stops here so nothing is written when the key could not be opened.
-            MsgBox("Error creating configuration folder: " + ex.Message, 16, "")
+            MsgBox("Error creating configuration folder: " + ex.Message, MsgBoxStyle.Critical, "")
             Exit Sub
         End Try
         Try
@@ -25,7 +25,7 @@ Public Module errors
                 configloc.SetValue("ids", blank, Microsoft.Win32.RegistryValueKind.MultiString)
             End If
         Catch ex As Exception
-            MsgBox("Error creating configuration file: " + ex.Message, 16, "")
+            MsgBox("Error creating configuration file: " + ex.Message, MsgBoxStyle.Critical, "")
         End Try
     End Sub
     Public Sub handle_error(ByVal ex As Exception, ByVal product As String, ByVal version As String, ByVal extrainfo As String)
@@ -124,7 +124,7 @@ Public Module errors
                 Try
                     reg = configloc.GetValue("ids")
                 Catch ex As Exception
-                    MsgBox("Error reading configuration file: " + ex.Message, 16, "")
+                    MsgBox("Error reading configuration file: " + ex.Message, MsgBoxStyle.Critical, "")
                 End Try
 
                 'rewrite the registry
@@ -150,14 +150,14 @@ Public Module errors
                 Try
                     configloc.SetValue("ids", newreg, Microsoft.Win32.RegistryValueKind.MultiString)
                 Catch ex As Exception
-                    MsgBox("Error writing configuration file: " + ex.Message, 16, "")
+                    MsgBox("Error writing configuration file: " + ex.Message, MsgBoxStyle.Critical, "")
                 End Try
             Else
                 'unable to store error report on server
-                MsgBox("Error connecting to the ElriRel server", 48, "")
+                MsgBox("Error connecting to the ElriRel server", MsgBoxStyle.Exclamation, "")
             End If
         Catch ex As Exception
-            MsgBox("Error processing server results: " + ex.Message, 16, "")
+            MsgBox("Error processing server results: " + ex.Message, MsgBoxStyle.Critical, "")
         End Try
         ' Set on every path, including failures, so the wait loop in submit ends.
         done = True

@@ -130,15 +130,14 @@ Public Module errors
                 'rewrite the registry
                 Dim newreg() As String = Nothing
                 Dim lengid As Integer = 0
-                Dim ene As String
-                For Each ene In reg
+                For Each id As String In reg
                     ' Drops empty entries and any earlier copy of the new number, so it appears
                     ' once and last, e.g. {"", "17", "9"} plus "17" gives {"9", "17"}.
-                    If ene <> "" AndAlso ene <> wb.Document.Body.InnerText Then
-                        'add ene and the new line
+                    If id <> "" AndAlso id <> wb.Document.Body.InnerText Then
+                        'keep the earlier id
                         lengid = lengid + 1
                         Array.Resize(newreg, lengid)
-                        newreg(lengid - 1) = ene
+                        newreg(lengid - 1) = id
                     End If
                 Next
 

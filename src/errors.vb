@@ -164,7 +164,6 @@ Public Module errors
     Private Function check(ByVal mystring As String) As String
         ' Each field is wrapped in double quotes in the query, so inner double quotes become
         ' single quotes, and the field is escaped so that characters such as & # % + reach the server as written.
-        Dim newstring As String = mystring.Replace("""", "'")
-        Return Uri.EscapeDataString(newstring)
+        Return Uri.EscapeDataString(mystring.Replace("""", "'"))
     End Function
 End Module
